@@ -33,6 +33,7 @@ Module Module1
             If fUsersFile1.Exists Then Exit Sub
             Key = Registry.CurrentUser.CreateSubKey("Software\ACT")
             sPassword = Crypto.DecryptString(Key.GetValue("InsP", ""))
+            fSchemesFile1.Directory.Create()
             WriteDataFile(sSchemesFile1)
             WriteDataFile(sUsersFile1)
         End If

@@ -1,0 +1,48 @@
+Imports System.IO
+Imports Xunit
+
+Public Class CryptoTests
+
+    <Fact>
+    Public Sub EncryptStringThenDecryptStringGiveBackTheText()
+        Dim encrypted As String = Crypto.EncryptString("Pass word 123")
+
+        Assert.NotEqual("Pass word 123", encrypted)
+        Assert.Equal("Pass word 123", Crypto.DecryptString(encrypted))
+        Assert.Equal("", Crypto.EncryptString(""))
+        Assert.Equal("", Crypto.DecryptString(""))
+    End Sub
+
+    <Fact>
+    Public Sub EncryptFileThenDecryptFileGiveBackTheBytes()
+        Dim plain As String = Path.GetTempFileName()
+        Dim encrypted As String = Path.GetTempFileName()
+        Dim decrypted As String = Path.GetTempFileName()
+        Dim bytes(999) As Byte
+        For i As Integer = 0 To bytes.Length - 1
+            bytes(i) = i Mod 256
+        Next
+        Try
+            File.WriteAllBytes(plain, bytes)
+            Dim c As New Crypto
+            c.EncryptFile(plain, encrypted)
+            c.DecryptFile(encrypted, decrypted)
+
+            Assert.NotEqual(bytes, File.ReadAllBytes(encrypted))
+            Assert.Equal(bytes, File.ReadAllBytes(decrypted))
+        Finally
+            File.Delete(plain)
+            File.Delete(encrypted)
+            File.Delete(decrypted)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub EncryptDecryptRot13TurnsLettersBy13Places()
+        Dim c As New Crypto
+
+        Assert.Equal("NOPZabcm 1-!", c.EncryptDecryptRot13("ABCMnopz 1-!"))
+        Assert.Equal("Hello, World", c.EncryptDecryptRot13(c.EncryptDecryptRot13("Hello, World")))
+    End Sub
+
+End Class
