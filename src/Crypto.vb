@@ -11,7 +11,7 @@ Public Class Crypto
         Dim msEncryptedStream As System.Security.Cryptography.ICryptoTransform = mProvider.CreateEncryptor
         Dim bPlainText As Byte
         Dim brFile As IO.BinaryReader = New IO.BinaryReader(IO.File.OpenRead(PlainFilePath))
-        Dim fsFile As IO.FileStream = IO.File.OpenWrite(EncryptedFilePath)
+        Dim fsFile As IO.FileStream = IO.File.Create(EncryptedFilePath)
         Dim csEncryptedStream As System.Security.Cryptography.CryptoStream = New System.Security.Cryptography.CryptoStream(fsFile, msEncryptedStream, System.Security.Cryptography.CryptoStreamMode.Write)
 
         Try
@@ -33,14 +33,14 @@ Public Class Crypto
         Dim msEncryptedStream As System.Security.Cryptography.ICryptoTransform = mProvider.CreateDecryptor
         Dim csEncryptedStream As System.Security.Cryptography.CryptoStream = New System.Security.Cryptography.CryptoStream(IO.File.OpenRead(EncryptedFilePath), msEncryptedStream, System.Security.Cryptography.CryptoStreamMode.Read)
         Dim brFile As IO.BinaryReader = New IO.BinaryReader(csEncryptedStream)
-        Dim bwFile As IO.BinaryWriter = New IO.BinaryWriter(IO.File.OpenWrite(DecryptedFilePath))
+        Dim bwFile As IO.BinaryWriter = New IO.BinaryWriter(IO.File.Create(DecryptedFilePath))
 
         Try
             Do
                 bEncrypted = brFile.ReadByte
                 bwFile.Write(bEncrypted)
             Loop
-        Catch
+        Catch ex As IO.EndOfStreamException
             bwFile.Flush()
         End Try
 
@@ -92,7 +92,6 @@ Public Class Crypto
         Dim csEncrypted As System.Security.Cryptography.CryptoStream
         Dim bCipherText As Byte()
         Dim DecryptedContent As String
-        Dim i As Integer
 
         bCipherText = Convert.FromBase64String(AString)
         Try
@@ -105,9 +104,7 @@ Public Class Crypto
                 Dim count As Integer = msReader.Length
                 ReDim bCipherText(count - 1)
                 msReader.Read(bCipherText, 0, count)
-                For i = 0 To count - 1
-                    DecryptedContent &= Chr(bCipherText(i))
-                Next
+                DecryptedContent = System.Text.Encoding.UTF8.GetString(bCipherText, 0, count)
             Finally
                 csEncrypted.Close()
             End Try
@@ -124,7 +121,7 @@ Public Class Crypto
         Dim sOutputText As String
 
         For i = 1 To sInputText.Length
-            sCharCode = Asc(Mid$(sInputText, i, 1))
+            sCharCode = AscW(Mid$(sInputText, i, 1))
             If sCharCode >= 65 And sCharCode < 91 Then
                 sCharCode = sCharCode + 13
                 If sCharCode >= 91 Then sCharCode = sCharCode - 26
@@ -134,7 +131,7 @@ Public Class Crypto
                 If sCharCode >= 123 Then sCharCode = sCharCode - 26
                 sOutputText = sOutputText & Chr(sCharCode)
             Else
-                sOutputText = sOutputText & Chr(sCharCode)
+                sOutputText = sOutputText & ChrW(sCharCode)
             End If
         Next
 

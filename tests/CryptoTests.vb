@@ -11,6 +11,8 @@ Public Class CryptoTests
         Assert.Equal("Pass word 123", Crypto.DecryptString(encrypted))
         Assert.Equal("", Crypto.EncryptString(""))
         Assert.Equal("", Crypto.DecryptString(""))
+        Dim accented As String = "Gr" & ChrW(252) & ChrW(223) & "e " & ChrW(8364)
+        Assert.Equal(accented, Crypto.DecryptString(Crypto.EncryptString(accented)))
     End Sub
 
     <Fact>
@@ -24,6 +26,9 @@ Public Class CryptoTests
         Next
         Try
             File.WriteAllBytes(plain, bytes)
+            Dim stale(4999) As Byte
+            File.WriteAllBytes(encrypted, stale)
+            File.WriteAllBytes(decrypted, stale)
             Dim c As New Crypto
             c.EncryptFile(plain, encrypted)
             c.DecryptFile(encrypted, decrypted)
@@ -43,6 +48,7 @@ Public Class CryptoTests
 
         Assert.Equal("NOPZabcm 1-!", c.EncryptDecryptRot13("ABCMnopz 1-!"))
         Assert.Equal("Hello, World", c.EncryptDecryptRot13(c.EncryptDecryptRot13("Hello, World")))
+        Assert.Equal("Tr" & ChrW(252) & "a " & ChrW(937), c.EncryptDecryptRot13("Ge" & ChrW(252) & "n " & ChrW(937)))
     End Sub
 
 End Class
