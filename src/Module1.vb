@@ -3,11 +3,11 @@ Imports Microsoft.Win32
 
 Module Module1
 
-    Dim UserApplicationFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
+    Dim CommonApplicationDataFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
     Dim sSchemesFile1 As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + "\Fenmelix\Advanced Menu Management\Data.dat"
     Dim sUsersFile1 As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + "\Fenmelix\Advanced Menu Management\Users.dat"
     Private sSchemesFile2 As String
-    Private sUsersFile21 As String
+    Private sUsersFile2 As String
     Private sPassword As String
     Dim Key As RegistryKey
 
