@@ -29,7 +29,7 @@ Public Class Crypto
     End Sub
 
     Public Sub DecryptFile(ByVal EncryptedFilePath As String, ByVal DecryptedFilePath As String)
-        Dim bEncrypted As Byte
+        Dim bDecrypted As Byte
         Dim msEncryptedStream As System.Security.Cryptography.ICryptoTransform = mProvider.CreateDecryptor
         Dim csEncryptedStream As System.Security.Cryptography.CryptoStream = New System.Security.Cryptography.CryptoStream(IO.File.OpenRead(EncryptedFilePath), msEncryptedStream, System.Security.Cryptography.CryptoStreamMode.Read)
         Dim brFile As IO.BinaryReader = New IO.BinaryReader(csEncryptedStream)
@@ -37,8 +37,8 @@ Public Class Crypto
 
         Try
             Do
-                bEncrypted = brFile.ReadByte
-                bwFile.Write(bEncrypted)
+                bDecrypted = brFile.ReadByte
+                bwFile.Write(bDecrypted)
             Loop
         Catch ex As IO.EndOfStreamException
             bwFile.Flush()
